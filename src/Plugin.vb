@@ -326,6 +326,17 @@ Partial Public Class Plugin
         _Password = sPassword
     End Sub
 
+    ''' <summary>
+    ''' Reads the block code, model code and sizes of the object that the processing works on.
+    ''' </summary>
+    Private Sub Inicializa(ByVal lObjectId As Long)
+        codObjetoBloque = GoScene.ObjectGetInfo(GlSessionId, lObjectId, Kdsdk.ObjectInfo.INFO_TYPENAME)
+        codModelo = GoScene.ObjectGetInfo(GlSessionId, lObjectId, Kdsdk.ObjectInfo.INFO_MODEL)
+        lTabla = GoScene.ObjectGetInfo(GlSessionId, lObjectId, Kdsdk.ObjectInfo.INFO_WIDTH)
+        pTabla = GoScene.ObjectGetInfo(GlSessionId, lObjectId, Kdsdk.ObjectInfo.INFO_DEPTH)
+        aTabla = GoScene.ObjectGetInfo(GlSessionId, lObjectId, Kdsdk.ObjectInfo.INFO_HEIGHT)
+    End Sub
+
 
     Public Function ProcesaVitrinasSegunTipo(ByVal lCallParamsBlock As Long, ByVal d As Long) As Boolean
         Dim lSceneObjectsNb As Integer
