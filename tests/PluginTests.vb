@@ -39,6 +39,16 @@ Public Class PluginTests
                 $"info|{id + 1}|INFO_PRICE|10"}
     End Function
 
+    ''' <summary>
+    ''' A VITRINA of catalogue 570 with model 7, whose door takes group and glass from keywords 5 and
+    ''' 6: its key is _2_90_60.
+    ''' </summary>
+    Private Shared Function Vitrina() As String()
+        Return Cabinet(1, "570", "VITRINA", "7", "60", "90", "FR_1PRVN").Concat({
+               "keyword|@Rubrique.GénériqueChoixNom(,5)|Grupo 2", "keyword|@Rubrique.GénériqueChoixNom(,6)|Mate",
+               "table|4|_2_90_60|Grupo 2 90x60|35"}).ToArray()
+    End Function
+
     Private Function Info(ByVal id As Integer, ByVal field As Integer) As String
         Return _Scene.ObjectGetInfo(0, id, field)
     End Function
@@ -55,9 +65,7 @@ Public Class PluginTests
 
     <Fact>
     Public Sub PartPlaced_RepricesDoorFromKeywordsOnceAndWritesDefaultSettings()
-        Escena(Cabinet(1, "570", "VITRINA", "7", "60", "90", "FR_1PRVN").Concat({
-               "keyword|@Rubrique.GénériqueChoixNom(,5)|Grupo 2", "keyword|@Rubrique.GénériqueChoixNom(,6)|Mate",
-               "table|4|_2_90_60|Grupo 2 90x60|35"}).ToArray())
+        Escena(Vitrina())
 
         Assert.True(New Plugin().OnObjectPlaceAfter(KDSDK.Appli.CallParamsFor(1)))
         Call New Plugin().OnObjectPlaceAfter(KDSDK.Appli.CallParamsFor(1))
@@ -101,8 +109,7 @@ Public Class PluginTests
     Public Sub PartPlaced_OtherCatalogueCodeInSettingsLeavesCabinetAlone()
         File.WriteAllLines(Path.Combine("Plugins", "lorravel", "lorravel.ini"),
                            {"[Configuracion]", "Catalogo=C:\Catalogos\otro.cat", "CatalogoCodigo=571"})
-        Escena(Cabinet(1, "570", "VITRINA", "7", "60", "90", "FR_1PRVN").Concat({
-               "keyword|@Rubrique.GénériqueChoixNom(,5)|Grupo 2", "table|4|_2_90_60|Grupo 2 90x60|35"}).ToArray())
+        Escena(Vitrina())
         Dim before = SceneText()
 
         Call New Plugin().OnObjectPlaceAfter(KDSDK.Appli.CallParamsFor(1))
@@ -114,8 +121,7 @@ Public Class PluginTests
     Public Sub PartPlaced_SettingsWithoutCatalogueGetDefaultsAndKeepTheRest()
         Dim ini = Path.Combine("Plugins", "lorravel", "lorravel.ini")
         File.WriteAllLines(ini, {"[Configuracion]", "CatalogoCodigo=571", "[Otro]", "Clave=1"})
-        Escena(Cabinet(1, "570", "VITRINA", "7", "60", "90", "FR_1PRVN").Concat({
-               "keyword|@Rubrique.GénériqueChoixNom(,5)|Grupo 2", "table|4|_2_90_60|Grupo 2 90x60|35"}).ToArray())
+        Escena(Vitrina())
 
         Call New Plugin().OnObjectPlaceAfter(KDSDK.Appli.CallParamsFor(1))
 
@@ -127,8 +133,7 @@ Public Class PluginTests
 
     <Fact>
     Public Sub BlockWithoutSession_ChangesNothing()
-        Escena(Cabinet(1, "570", "VITRINA", "7", "60", "90", "FR_1PRVN").Concat({
-               "keyword|@Rubrique.GénériqueChoixNom(,5)|Grupo 2", "table|4|_2_90_60|Grupo 2 90x60|35"}).ToArray())
+        Escena(Vitrina())
         Dim before = SceneText()
 
         Call New Plugin().OnObjectPlaceAfter(0)
@@ -158,7 +163,7 @@ Public Class PluginTests
 
     <Fact>
     Public Sub PartPlaced_CristalFusinStripsNoteAndKeepsPrice()
-        Escena(Cabinet(1, "570", "VITRINA", "7", "60", "90", "FR_1PRVN").Concat({
+        Escena(Vitrina().Concat({
                "info|2|INFO_REFERENCEDESIGNATION|" & Note("Grupo 2", "Mate", "35").Replace(vbCrLf, "\r\n"),
                "keyword|@Rubrique.GénériqueChoixNom(,5)|Cristal Fusin"}).ToArray())
 
