@@ -148,40 +148,45 @@ Partial Public Class Plugin
         ' Session opening for plugin
         GlSessionId = GoAppli.StartSessionFromCallParams(lCallParamsBlock)
 
-        ' A session id of 0 means the call parameters did not open a session. In that case no
-        ' processing happens.
-        If GlSessionId <> 0 Then
-            'obtener codigo del catalogo
-            sError = GoScene.ObjectGetInfo(GlSessionId, -2, Kdsdk.ObjectInfo.kObjectInfoCatalogCode)
+        ' A model code left from an earlier event must not raise the Gola warning below.
+        codModelo = String.Empty
 
-            'Leer fichero de aplicacion
-            Call CargaConfig()
+        ' The session is ended and the shared objects cleared even when processing throws.
+        Try
+            ' A session id of 0 means the call parameters did not open a session. In that case no
+            ' processing happens.
+            If GlSessionId <> 0 Then
+                'obtener codigo del catalogo
+                sError = GoScene.ObjectGetInfo(GlSessionId, -2, Kdsdk.ObjectInfo.kObjectInfoCatalogCode)
 
-            ' Processing uses the same object id whose catalog code was just read.
-            If (CheckCatalogoWelnotro(sError)) Then
-                Call Inicializa(-2)
+                'Leer fichero de aplicacion
+                Call CargaConfig()
 
-                ' The second argument is 1 when a part is placed and 2 when a part is
-                ' finished.
-                bRet = ProcesaVitrinasSegunTipo(lCallParamsBlock, 1)
+                ' Processing uses the same object id whose catalog code was just read.
+                If (CheckCatalogoWelnotro(sError)) Then
+                    Call Inicializa(-2)
+
+                    ' The second argument is 1 when a part is placed and 2 when a part is
+                    ' finished.
+                    bRet = ProcesaVitrinasSegunTipo(lCallParamsBlock, 1)
+                End If
             End If
-        End If
 
-        ' This warning is checked even when the session or catalog check failed, using
-        ' codModelo as it stands on this instance.
-        Select Case codModelo
-            Case "1GL", "2GL", "7GL", "8GL", "13GL", "14GL", "234GL", "235GL", "236GL", "19GL", "20GL", "25GL", "26GL", "32GL", "66GL", "1071GL", "1131GL", "134GL", "137GL", "MAGL", "MEGL", "R7GL", "YEGL"
-                MessageBox.Show("Tirador Gola no presupuestado." + vbCrLf + "Introduzca el tirador correspondiente del capítulo 'Tirador Gola' junto con los accesorios.", "¡¡ATENCION!!", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
-        End Select
-
-        ' EndSession runs even when no session was opened (id 0). The shared COM objects are
-        ' released, and _ProcesaVitrinas is cleared because it was built with this session's
-        ' id and objects. The next event must rebuild it rather than reuse it.
-        bFin = GoAppli.EndSession(GlSessionId)
-        GoAppli = Nothing
-        GoScene = Nothing
-        GoCatalog = Nothing
-        _ProcesaVitrinas = Nothing
+            ' codModelo is set only by Inicializa above, so the warning is for this placed part alone.
+            Select Case codModelo
+                Case "1GL", "2GL", "7GL", "8GL", "13GL", "14GL", "234GL", "235GL", "236GL", "19GL", "20GL", "25GL", "26GL", "32GL", "66GL", "1071GL", "1131GL", "134GL", "137GL", "MAGL", "MEGL", "R7GL", "YEGL"
+                    MessageBox.Show("Tirador Gola no presupuestado." + vbCrLf + "Introduzca el tirador correspondiente del capítulo 'Tirador Gola' junto con los accesorios.", "¡¡ATENCION!!", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            End Select
+        Finally
+            ' EndSession runs even when no session was opened (id 0). The shared COM objects are
+            ' released, and _ProcesaVitrinas is cleared because it was built with this session's
+            ' id and objects. The next event must rebuild it rather than reuse it.
+            bFin = GoAppli.EndSession(GlSessionId)
+            GoAppli = Nothing
+            GoScene = Nothing
+            GoCatalog = Nothing
+            _ProcesaVitrinas = Nothing
+        End Try
 
         ' Return true to clear object place operation
         Return True
@@ -202,25 +207,27 @@ Partial Public Class Plugin
 
         GlSessionId = GoAppli.StartSessionFromCallParams(lCallParamsBlock)
 
-        If GlSessionId <> 0 Then
-            'obtener codigo del catalogo
-            sError = GoScene.ObjectGetInfo(GlSessionId, -2, Kdsdk.ObjectInfo.kObjectInfoCatalogCode)
+        Try
+            If GlSessionId <> 0 Then
+                'obtener codigo del catalogo
+                sError = GoScene.ObjectGetInfo(GlSessionId, -2, Kdsdk.ObjectInfo.kObjectInfoCatalogCode)
 
-            'Leer fichero de aplicacion
-            Call CargaConfig()
+                'Leer fichero de aplicacion
+                Call CargaConfig()
 
-            If (CheckCatalogoWelnotro(sError)) Then
-                Call Inicializa(-2)
+                If (CheckCatalogoWelnotro(sError)) Then
+                    Call Inicializa(-2)
 
-                bRet = ProcesaVitrinasSegunTipo(lCallParamsBlock, 2)
+                    bRet = ProcesaVitrinasSegunTipo(lCallParamsBlock, 2)
+                End If
             End If
-        End If
-
-        bFin = GoAppli.EndSession(GlSessionId)
-        GoAppli = Nothing
-        GoScene = Nothing
-        GoCatalog = Nothing
-        _ProcesaVitrinas = Nothing
+        Finally
+            bFin = GoAppli.EndSession(GlSessionId)
+            GoAppli = Nothing
+            GoScene = Nothing
+            GoCatalog = Nothing
+            _ProcesaVitrinas = Nothing
+        End Try
 
         ' Return true to clear object place operation
         Return True
@@ -240,36 +247,39 @@ Partial Public Class Plugin
 
         GlSessionId = GoAppli.StartSessionFromCallParams(lCallParamsBlock)
 
-        ' Any non-zero session id converts to True.
-        If GlSessionId Then
-            lNumObjetos = GoScene.SceneGetObjectsNb(GlSessionId)
+        Try
+            ' Any non-zero session id converts to True.
+            If GlSessionId Then
+                lNumObjetos = GoScene.SceneGetObjectsNb(GlSessionId)
 
-            If lNumObjetos > 0 Then
+                If lNumObjetos > 0 Then
 
-                ' Extract object codes
-                Call CargaConfig()
+                    ' Extract object codes
+                    Call CargaConfig()
 
-                ' Scene object indices run from 1 to the count.
-                For i = 1 To lNumObjetos
-                    lObjectId = GoScene.SceneGetObjectId(GlSessionId, i)
+                    ' Scene object indices run from 1 to the count.
+                    For i = 1 To lNumObjetos
+                        lObjectId = GoScene.SceneGetObjectId(GlSessionId, i)
 
-                    sError = GoScene.ObjectGetInfo(GlSessionId, lObjectId, Kdsdk.ObjectInfo.kObjectInfoCatalogCode)
+                        sError = GoScene.ObjectGetInfo(GlSessionId, lObjectId, Kdsdk.ObjectInfo.kObjectInfoCatalogCode)
 
-                    ' Objects without a catalog code are skipped before the catalog check.
-                    If Not String.IsNullOrEmpty(sError) Then
-                        If (CheckCatalogoWelnotro(sError)) Then
-                            bRet = ProcesaVitrinaSegunTipoAG(lCallParamsBlock, 1, lObjectId)
+                        ' Objects without a catalog code are skipped before the catalog check.
+                        If Not String.IsNullOrEmpty(sError) Then
+                            If (CheckCatalogoWelnotro(sError)) Then
+                                bRet = ProcesaVitrinaSegunTipoAG(lCallParamsBlock, 1, lObjectId)
+                            End If
                         End If
-                    End If
 
-                Next
+                    Next
+                End If
             End If
-        End If
-        bFin = GoAppli.EndSession(GlSessionId)
-        GoAppli = Nothing
-        GoScene = Nothing
-        GoCatalog = Nothing
-        _ProcesaVitrinas = Nothing
+        Finally
+            bFin = GoAppli.EndSession(GlSessionId)
+            GoAppli = Nothing
+            GoScene = Nothing
+            GoCatalog = Nothing
+            _ProcesaVitrinas = Nothing
+        End Try
 
         ' Return true to clear object place operation
         Return True

@@ -98,18 +98,22 @@ Public Class ProcesaVitrinas
 
         If gCristales <> "0" Then
             nuevaTabla = _Catalog.TableGetLineRankFromName(GlSessionId, 4, 0, 1, gCristales, False)
-            lIncremento = _Catalog.TableGetLineInfo(GlSessionId, 4, 0, nuevaTabla, 3)
+            ' Only a positive rank counts as a match, as in the AG methods. When there is no
+            ' match, the object is left untouched.
+            If nuevaTabla > 0 Then
+                lIncremento = _Catalog.TableGetLineInfo(GlSessionId, 4, 0, nuevaTabla, 3)
 
-            ' lCristalChoice is always 0 here, so the price equals the increment. CLng throws if
-            ' the table cell is not numeric and rounds halves to even.
-            lNPuntos = lCristalChoice + CLng(lIncremento)
+                ' lCristalChoice is always 0 here, so the price equals the increment. CLng throws if
+                ' the table cell is not numeric and rounds halves to even.
+                lNPuntos = lCristalChoice + CLng(lIncremento)
 
-            lPuntos = lPuntos & vbCrLf & _
-                      "#Incremento por cristal " & descGrupoGL & " (" & codGrupoGL & ") de " & lIncremento & " puntos.#"
+                lPuntos = lPuntos & vbCrLf & _
+                          "#Incremento por cristal " & descGrupoGL & " (" & codGrupoGL & ") de " & lIncremento & " puntos.#"
 
-            GoScene.ObjectSetInfo(GlSessionId, -2, CStr(lNPuntos), ObjectInfo.INFO_PRICE)
-            GoScene.ObjectSetInfo(GlSessionId, -2, CStr(lNPuntos), ObjectInfo.INFO_BASEPRICE)
-            GoScene.ObjectSetInfo(GlSessionId, -2, lPuntos, ObjectInfo.INFO_REFERENCEDESIGNATION)
+                GoScene.ObjectSetInfo(GlSessionId, -2, CStr(lNPuntos), ObjectInfo.INFO_PRICE)
+                GoScene.ObjectSetInfo(GlSessionId, -2, CStr(lNPuntos), ObjectInfo.INFO_BASEPRICE)
+                GoScene.ObjectSetInfo(GlSessionId, -2, lPuntos, ObjectInfo.INFO_REFERENCEDESIGNATION)
+            End If
         End If
 
     End Sub
@@ -217,8 +221,8 @@ Public Class ProcesaVitrinas
                             ' The price is the increment alone, because lCristalChoice stays 0.
                             Dim lNpuntos = lCristalChoice + CLng(lIncremento)
 
-                            ' The note follows a CR LF, and FormateaDescripcion relies on that
-                            ' two-character gap to cut the note off again.
+                            ' The note follows a CR LF, and FormateaDescripcion looks for that CR LF
+                            ' and "#" to cut the note off again.
                             lPuntos = lPuntos & vbCrLf & _
                                       "#Incremento por cristal " & descGrupoGL & " (" & gCristales & ") de " & lIncremento & " puntos.#"
 
@@ -492,18 +496,17 @@ Public Class ProcesaVitrinas
     End Sub
 
     ''' <summary>
-    ''' Returns the designation with any appended note removed. It cuts at the first "#" and also
-    ''' drops the two characters before it, which are the CR LF added with the note. Text without
-    ''' "#" is returned unchanged.
+    ''' Returns the designation with any appended note removed. It cuts at the first CR LF that is
+    ''' followed by "#", which is how the note is added. Text without a note is returned unchanged,
+    ''' even where it holds a "#" of its own.
     ''' </summary>
     Private Function FormateaDescripcion(ByVal desc As String) As String
         Dim pos As Object
-        pos = InStr(1, desc, "#")
+        pos = InStr(1, desc, vbCrLf & "#")
         If pos > 0 Then
-            ' For "Mueble" & vbCrLf & "#...#", the "#" is at position 9, so Mid keeps 6
-            ' characters: "Mueble". A "#" at position 3 yields an empty string. A "#" at position
-            ' 1 or 2 gives a negative length, which Mid rejects with an exception.
-            desc = Mid(desc, 1, pos - 3)
+            ' For "Mueble" & vbCrLf & "#...#", the CR LF is at position 7, so Mid keeps 6
+            ' characters: "Mueble".
+            desc = Mid(desc, 1, pos - 1)
         End If
         FormateaDescripcion = desc
     End Function

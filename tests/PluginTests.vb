@@ -150,15 +150,20 @@ Public Class PluginTests
                "object|3|0", "info|3|kObjectInfoCatalogCode|570", "info|3|INFO_TYPENAME|FR_1PRVAMA",
                "info|3|INFO_WIDTH|45", "info|3|INFO_HEIGHT|90", $"info|3|INFO_REFERENCEDESIGNATION|{Door}",
                "info|3|85|Grupo 2", "info|3|86|MA",
+               "object|4|0", "info|4|kObjectInfoCatalogCode|570", "info|4|INFO_TYPENAME|FR_1PRVAMA",
+               "info|4|INFO_WIDTH|50", "info|4|INFO_HEIGHT|90", "info|4|85|Grupo 2", "info|4|INFO_PRICE|10",
                "keyword|@Rubrique.GénériqueChoixNom(,4)|Grupo 4", "keyword|@Rubrique.GénériqueChoixNom(,5)|Gris",
                "table|4|_4_45_60|Grupo 4 45x60|20", "table|4|_2_90_45|Grupo 2 90x45|25"}).ToArray())
 
         Call New Plugin().OnObjectPlaceAfter(KDSDK.Appli.CallParamsFor(1))
         Call New Plugin().OnObjectPlaceAfter(KDSDK.Appli.CallParamsFor(3))
+        ' Its key _2_90_50 is not in table 4, so it keeps its price.
+        Call New Plugin().OnObjectPlaceAfter(KDSDK.Appli.CallParamsFor(4))
 
         Assert.Equal("20", Info(2, KDSDK.ObjectInfo.INFO_PRICE))
         Assert.Equal("25", Info(3, KDSDK.ObjectInfo.INFO_BASEPRICE))
         Assert.Equal(Note("Grupo 2", "MA", "25"), Info(3, KDSDK.ObjectInfo.INFO_REFERENCEDESIGNATION))
+        Assert.Equal("10", Info(4, KDSDK.ObjectInfo.INFO_PRICE))
     End Sub
 
     <Fact>
