@@ -57,8 +57,7 @@ Public Class ProcesaVitrinas
     End Sub
 
     ''' <summary>
-    ''' Reprices object -2 itself rather than its children. Here gCristales holds the lookup key and
-    ''' codGrupoGL the glass code shown in the note, which is the reverse of the AG methods.
+    ''' Reprices object -2 itself rather than its children.
     ''' </summary>
     Public Sub Vitrina3b(ByVal aTabla As Int64, ByVal lTabla As Int64)
         Dim lCristalChoice, lNPuntos As Double
@@ -66,7 +65,7 @@ Public Class ProcesaVitrinas
         Dim nuevaTabla As Int64
 
         lCristalChoice = 0
-        codGrupoGL = String.Empty
+        gCristales = String.Empty
         descGrupoGL = String.Empty
 
         lPuntos = GoScene.ObjectGetInfo(GlSessionId, -2, ObjectInfo.INFO_REFERENCEDESIGNATION)
@@ -74,30 +73,30 @@ Public Class ProcesaVitrinas
         ' designation.
         lPuntos = FormateaDescripcion(lPuntos)
         descGrupoGL = GoScene.ObjectGetInfo(GlSessionId, -2, 85)
-        codGrupoGL = GoScene.ObjectGetInfo(GlSessionId, -2, 86)
+        gCristales = GoScene.ObjectGetInfo(GlSessionId, -2, 86)
 
         ' The key is "_<group>_<aTabla>_<lTabla>". For example, Grupo 2 with aTabla 60 and lTabla
         ' 90 gives "_2_60_90". Any unlisted description uses "_0_".
         Select Case descGrupoGL
             Case "Grupo 1"
-                gCristales = "_1_" & aTabla & "_" & lTabla
+                codGrupoGL = "_1_" & aTabla & "_" & lTabla
             Case "Grupo 2"
-                gCristales = "_2_" & aTabla & "_" & lTabla
+                codGrupoGL = "_2_" & aTabla & "_" & lTabla
             Case "Grupo 3"
-                gCristales = "_3_" & aTabla & "_" & lTabla
+                codGrupoGL = "_3_" & aTabla & "_" & lTabla
             Case "Grupo 4"
-                gCristales = "_4_" & aTabla & "_" & lTabla
+                codGrupoGL = "_4_" & aTabla & "_" & lTabla
             Case "Cristal Fusin"
-                gCristales = "0"
+                codGrupoGL = "0"
                 ' Fusin glass carries no surcharge. Only the stripped designation is written back,
                 ' which removes an old note, and the price is left as it was.
                 GoScene.ObjectSetInfo(GlSessionId, -2, lPuntos, ObjectInfo.INFO_REFERENCEDESIGNATION)
             Case Else
-                gCristales = "_0_"
+                codGrupoGL = "_0_"
         End Select
 
-        If gCristales <> "0" Then
-            nuevaTabla = _Catalog.TableGetLineRankFromName(GlSessionId, 4, 0, 1, gCristales, False)
+        If codGrupoGL <> "0" Then
+            nuevaTabla = _Catalog.TableGetLineRankFromName(GlSessionId, 4, 0, 1, codGrupoGL, False)
             ' Only a positive rank counts as a match, as in the AG methods. When there is no
             ' match, the object is left untouched.
             If nuevaTabla > 0 Then
@@ -108,7 +107,7 @@ Public Class ProcesaVitrinas
                 lNPuntos = lCristalChoice + CLng(lIncremento)
 
                 lPuntos = lPuntos & vbCrLf & _
-                          "#Incremento por cristal " & descGrupoGL & " (" & codGrupoGL & ") de " & lIncremento & " puntos.#"
+                          "#Incremento por cristal " & descGrupoGL & " (" & gCristales & ") de " & lIncremento & " puntos.#"
 
                 GoScene.ObjectSetInfo(GlSessionId, -2, CStr(lNPuntos), ObjectInfo.INFO_PRICE)
                 GoScene.ObjectSetInfo(GlSessionId, -2, CStr(lNPuntos), ObjectInfo.INFO_BASEPRICE)
