@@ -136,7 +136,7 @@ Partial Public Class Plugin
     End Property
 
     Public Function OnObjectPlaceAfter(ByVal lCallParamsBlock As Integer) As Boolean
-        Dim sError As String
+        Dim sCatalogCode As String
         Dim bRet As Boolean
         Dim bFin As Boolean
 
@@ -157,13 +157,13 @@ Partial Public Class Plugin
             ' processing happens.
             If GlSessionId <> 0 Then
                 'obtener codigo del catalogo
-                sError = GoScene.ObjectGetInfo(GlSessionId, -2, Kdsdk.ObjectInfo.kObjectInfoCatalogCode)
+                sCatalogCode = GoScene.ObjectGetInfo(GlSessionId, -2, Kdsdk.ObjectInfo.kObjectInfoCatalogCode)
 
                 'Leer fichero de aplicacion
                 Call CargaConfig()
 
                 ' Processing uses the same object id whose catalog code was just read.
-                If (CheckCatalogoWelnotro(sError)) Then
+                If (CheckCatalogoWelnotro(sCatalogCode)) Then
                     Call Inicializa(-2)
 
                     ' The second argument is 1 when a part is placed and 2 when a part is
@@ -193,7 +193,7 @@ Partial Public Class Plugin
     End Function
 
     Public Function OnObjectFinishesAfter(ByVal lCallParamsBlock As Long) As Boolean
-        Dim sError As String
+        Dim sCatalogCode As String
         Dim bRet As Boolean
         Dim bFin As Boolean
 
@@ -210,12 +210,12 @@ Partial Public Class Plugin
         Try
             If GlSessionId <> 0 Then
                 'obtener codigo del catalogo
-                sError = GoScene.ObjectGetInfo(GlSessionId, -2, Kdsdk.ObjectInfo.kObjectInfoCatalogCode)
+                sCatalogCode = GoScene.ObjectGetInfo(GlSessionId, -2, Kdsdk.ObjectInfo.kObjectInfoCatalogCode)
 
                 'Leer fichero de aplicacion
                 Call CargaConfig()
 
-                If (CheckCatalogoWelnotro(sError)) Then
+                If (CheckCatalogoWelnotro(sCatalogCode)) Then
                     Call Inicializa(-2)
 
                     bRet = ProcesaVitrinasSegunTipo(lCallParamsBlock, 2)
@@ -235,7 +235,7 @@ Partial Public Class Plugin
 
 
     Public Function OnSceneGenericFinishesAfter(ByVal lCallParamsBlock As Long) As Boolean
-        Dim sError As String
+        Dim sCatalogCode As String
         Dim bRet As Boolean
         Dim bFin As Boolean
         ' All three variables are Long.
@@ -261,11 +261,11 @@ Partial Public Class Plugin
                     For i = 1 To lNumObjetos
                         lObjectId = GoScene.SceneGetObjectId(GlSessionId, i)
 
-                        sError = GoScene.ObjectGetInfo(GlSessionId, lObjectId, Kdsdk.ObjectInfo.kObjectInfoCatalogCode)
+                        sCatalogCode = GoScene.ObjectGetInfo(GlSessionId, lObjectId, Kdsdk.ObjectInfo.kObjectInfoCatalogCode)
 
                         ' Objects without a catalog code are skipped before the catalog check.
-                        If Not String.IsNullOrEmpty(sError) Then
-                            If (CheckCatalogoWelnotro(sError)) Then
+                        If Not String.IsNullOrEmpty(sCatalogCode) Then
+                            If (CheckCatalogoWelnotro(sCatalogCode)) Then
                                 bRet = ProcesaVitrinaSegunTipoAG(lCallParamsBlock, 1, lObjectId)
                             End If
                         End If
