@@ -348,7 +348,7 @@ Partial Public Class Plugin
     End Sub
 
 
-    Public Function ProcesaVitrinasSegunTipo(ByVal lCallParamsBlock As Long, ByVal d As Long) As Boolean
+    Public Function ProcesaVitrinasSegunTipo(ByVal lCallParamsBlock As Long, ByVal auxd As Long) As Boolean
         Dim lSceneObjectsNb As Integer
 
         lSceneObjectsNb = GoScene.ObjectGetChildrenNb(GlSessionId, -2, 0)
@@ -365,11 +365,11 @@ Partial Public Class Plugin
 
         Select Case codObjetoBloque
             Case "VITRINA", "VITRINAG"
-                _ProcesaVitrinas.Vitrina(lSceneObjectsNb, d, codModelo, aTabla, lTabla)
+                _ProcesaVitrinas.Vitrina(lSceneObjectsNb, auxd, codModelo, aTabla, lTabla)
             Case "VITRINA2"
-                _ProcesaVitrinas.Vitrina2(lSceneObjectsNb, d, codModelo, aTabla, lTabla)
+                _ProcesaVitrinas.Vitrina2(lSceneObjectsNb, auxd, codModelo, aTabla, lTabla)
             Case "VITRINA3"
-                _ProcesaVitrinas.Vitrina3(lSceneObjectsNb, d, codModelo, aTabla, lTabla)
+                _ProcesaVitrinas.Vitrina3(lSceneObjectsNb, auxd, codModelo, aTabla, lTabla)
             ' These block codes are handled without the child count or model code.
             Case "FR_1PRVAMA", "FR_1PRVAME", "FR_1PRVAR7", "FR_1PRVAYE", "FR_1PABAMA", "FR_1PABAME", "FR_1PABAR7", "FR_1PABAYE"
                 _ProcesaVitrinas.Vitrina3b(aTabla, lTabla)
@@ -380,7 +380,7 @@ Partial Public Class Plugin
     End Function
 
 
-    Public Function ProcesaVitrinaSegunTipoAG(ByVal lCallParamsBlock As Long, ByVal d As Long, ByVal lObjectId As Long) As Boolean
+    Public Function ProcesaVitrinaSegunTipoAG(ByVal lCallParamsBlock As Long, ByVal auxd As Long, ByVal lObjectId As Long) As Boolean
         Dim lSceneObjectsNb As Long
 
         Call Inicializa(lObjectId)
@@ -403,11 +403,11 @@ Partial Public Class Plugin
 
         Select Case codObjetoBloque
             Case "VITRINA", "VITRINAG"
-                _ProcesaVitrinas.VitrinaAG(lSceneObjectsNb, d, lObjectId, codModelo, aTabla, lTabla)
+                _ProcesaVitrinas.VitrinaAG(lSceneObjectsNb, auxd, lObjectId, codModelo, aTabla, lTabla)
             Case "VITRINA2"
-                _ProcesaVitrinas.Vitrina2AG(lSceneObjectsNb, d, lObjectId, codModelo, aTabla, lTabla)
+                _ProcesaVitrinas.Vitrina2AG(lSceneObjectsNb, auxd, lObjectId, codModelo, aTabla, lTabla)
             Case "VITRINA3"
-                _ProcesaVitrinas.Vitrina3AG(lSceneObjectsNb, d, lObjectId, codModelo, aTabla, lTabla)
+                _ProcesaVitrinas.Vitrina3AG(lSceneObjectsNb, auxd, lObjectId, codModelo, aTabla, lTabla)
             Case Else
 
         End Select
