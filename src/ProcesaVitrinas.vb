@@ -61,17 +61,17 @@ Public Class ProcesaVitrinas
     ''' </summary>
     Public Sub Vitrina3b(ByVal aTabla As Int64, ByVal lTabla As Int64)
         Dim lCristalChoice, lNPuntos As Double
-        Dim lPuntos, gCristales, descGrupoGL, codGrupoGL, lIncremento As String
+        Dim lDescripcion, gCristales, descGrupoGL, codGrupoGL, lIncremento As String
         Dim nuevaTabla As Int64
 
         lCristalChoice = 0
         gCristales = String.Empty
         descGrupoGL = String.Empty
 
-        lPuntos = GoScene.ObjectGetInfo(GlSessionId, -2, ObjectInfo.INFO_REFERENCEDESIGNATION)
+        lDescripcion = GoScene.ObjectGetInfo(GlSessionId, -2, ObjectInfo.INFO_REFERENCEDESIGNATION)
         ' Strip any earlier note first, so that repeated runs leave exactly one note on the
         ' designation.
-        lPuntos = FormateaDescripcion(lPuntos)
+        lDescripcion = FormateaDescripcion(lDescripcion)
         descGrupoGL = GoScene.ObjectGetInfo(GlSessionId, -2, 85)
         gCristales = GoScene.ObjectGetInfo(GlSessionId, -2, 86)
 
@@ -90,7 +90,7 @@ Public Class ProcesaVitrinas
                 codGrupoGL = "0"
                 ' Fusin glass carries no surcharge. Only the stripped designation is written back,
                 ' which removes an old note, and the price is left as it was.
-                GoScene.ObjectSetInfo(GlSessionId, -2, lPuntos, ObjectInfo.INFO_REFERENCEDESIGNATION)
+                GoScene.ObjectSetInfo(GlSessionId, -2, lDescripcion, ObjectInfo.INFO_REFERENCEDESIGNATION)
             Case Else
                 codGrupoGL = "_0_"
         End Select
@@ -106,12 +106,12 @@ Public Class ProcesaVitrinas
                 ' the table cell is not numeric and rounds halves to even.
                 lNPuntos = lCristalChoice + CLng(lIncremento)
 
-                lPuntos = lPuntos & vbCrLf & _
+                lDescripcion = lDescripcion & vbCrLf & _
                           "#Incremento por cristal " & descGrupoGL & " (" & gCristales & ") de " & lIncremento & " puntos.#"
 
                 GoScene.ObjectSetInfo(GlSessionId, -2, CStr(lNPuntos), ObjectInfo.INFO_PRICE)
                 GoScene.ObjectSetInfo(GlSessionId, -2, CStr(lNPuntos), ObjectInfo.INFO_BASEPRICE)
-                GoScene.ObjectSetInfo(GlSessionId, -2, lPuntos, ObjectInfo.INFO_REFERENCEDESIGNATION)
+                GoScene.ObjectSetInfo(GlSessionId, -2, lDescripcion, ObjectInfo.INFO_REFERENCEDESIGNATION)
             End If
         End If
 
@@ -125,7 +125,7 @@ Public Class ProcesaVitrinas
         Dim ltypename As String
         Dim lchildId As Int64
         Dim lCristalChoice As Double
-        Dim lPuntos, lIncremento As String
+        Dim lDescripcion, lIncremento As String
         Dim gCristales, descGrupoGL, codGrupoGL As String
         Dim nuevaTabla As Int64
 
@@ -143,8 +143,8 @@ Public Class ProcesaVitrinas
                      "FR_1CVCH", "FR_1PABVN", "FR_1PABVCH", "FR_1PRRVN", "FR_1PEVCH", "FR_1PARVN", "FR_PP2VN", "FR_PP2VAN", _
                      "FR_1PRVA", "FR_1PHVA", "FR_1PRVVERT", "FR_1PAVA", "FR_1PARVGL", "FR_1PBVGL"
                     lCristalChoice = 0
-                    lPuntos = GoScene.ObjectGetInfo(Me.GlSessionId, lchildId, ObjectInfo.INFO_REFERENCEDESIGNATION)
-                    lPuntos = FormateaDescripcion(lPuntos)
+                    lDescripcion = GoScene.ObjectGetInfo(Me.GlSessionId, lchildId, ObjectInfo.INFO_REFERENCEDESIGNATION)
+                    lDescripcion = FormateaDescripcion(lDescripcion)
 
                     ' auxd 1 reads the group from scene keywords for most model codes. auxd 2
                     ' always reads it from the child's own info fields. Which fields are read
@@ -205,7 +205,7 @@ Public Class ProcesaVitrinas
                             codGrupoGL = "0"
                             ' The stripped designation is written back so that no stale surcharge
                             ' note remains. The price is not touched.
-                            GoScene.ObjectSetInfo(GlSessionId, lchildId, lPuntos, ObjectInfo.INFO_REFERENCEDESIGNATION)
+                            GoScene.ObjectSetInfo(GlSessionId, lchildId, lDescripcion, ObjectInfo.INFO_REFERENCEDESIGNATION)
                         Case Else
                             codGrupoGL = "_0_"
                     End Select
@@ -222,12 +222,12 @@ Public Class ProcesaVitrinas
 
                             ' The note follows a CR LF, and FormateaDescripcion looks for that CR LF
                             ' and "#" to cut the note off again.
-                            lPuntos = lPuntos & vbCrLf & _
+                            lDescripcion = lDescripcion & vbCrLf & _
                                       "#Incremento por cristal " & descGrupoGL & " (" & gCristales & ") de " & lIncremento & " puntos.#"
 
                             GoScene.ObjectSetInfo(GlSessionId, lchildId, CStr(lNpuntos), ObjectInfo.INFO_PRICE)
                             GoScene.ObjectSetInfo(GlSessionId, lchildId, CStr(lNpuntos), ObjectInfo.INFO_BASEPRICE)
-                            GoScene.ObjectSetInfo(GlSessionId, lchildId, lPuntos, ObjectInfo.INFO_REFERENCEDESIGNATION)
+                            GoScene.ObjectSetInfo(GlSessionId, lchildId, lDescripcion, ObjectInfo.INFO_REFERENCEDESIGNATION)
                         End If
                     End If
             End Select
@@ -241,7 +241,7 @@ Public Class ProcesaVitrinas
         Dim ltypename As String
         Dim lchildId As Int64
         Dim lCristalChoice As Double
-        Dim lPuntos, lIncremento As String
+        Dim lDescripcion, lIncremento As String
         Dim descGrupoGL, gCristales, codGrupoGL As String
         Dim nuevaTabla, mitadTabla As Int64
 
@@ -257,8 +257,8 @@ Public Class ProcesaVitrinas
                      "FR_2PCVHN", "FR_2PCVAHN", "FR_2PCVBN", "FR_2PCVABN", "FR_2PCVAAN", "FR_2PARVGL", "FR_2PBVGL"
                     lCristalChoice = 0
 
-                    lPuntos = GoScene.ObjectGetInfo(Me.GlSessionId, lchildId, ObjectInfo.INFO_REFERENCEDESIGNATION)
-                    lPuntos = FormateaDescripcion(lPuntos)
+                    lDescripcion = GoScene.ObjectGetInfo(Me.GlSessionId, lchildId, ObjectInfo.INFO_REFERENCEDESIGNATION)
+                    lDescripcion = FormateaDescripcion(lDescripcion)
 
                     Select Case auxd
                         Case 1
@@ -317,7 +317,7 @@ Public Class ProcesaVitrinas
                             codGrupoGL = "_4_" & aTabla & "_" & mitadTabla
                         Case "Cristal Fusin"
                             codGrupoGL = "0"
-                            GoScene.ObjectSetInfo(GlSessionId, lchildId, lPuntos, ObjectInfo.INFO_REFERENCEDESIGNATION)
+                            GoScene.ObjectSetInfo(GlSessionId, lchildId, lDescripcion, ObjectInfo.INFO_REFERENCEDESIGNATION)
                         Case Else
                             codGrupoGL = "_0_"
                     End Select
@@ -331,11 +331,11 @@ Public Class ProcesaVitrinas
                             ' note still shows 35.
                             Dim lNpuntos = 2 * (lCristalChoice + CLng(lIncremento))
 
-                            lPuntos = lPuntos & vbCrLf & "#Incremento por cristal " & descGrupoGL & " (" & gCristales & ") de " & lIncremento & " puntos.#"
+                            lDescripcion = lDescripcion & vbCrLf & "#Incremento por cristal " & descGrupoGL & " (" & gCristales & ") de " & lIncremento & " puntos.#"
 
                             GoScene.ObjectSetInfo(GlSessionId, lchildId, CStr(lNpuntos), ObjectInfo.INFO_PRICE)
                             GoScene.ObjectSetInfo(GlSessionId, lchildId, CStr(lNpuntos), ObjectInfo.INFO_BASEPRICE)
-                            GoScene.ObjectSetInfo(GlSessionId, lchildId, lPuntos, ObjectInfo.INFO_REFERENCEDESIGNATION)
+                            GoScene.ObjectSetInfo(GlSessionId, lchildId, lDescripcion, ObjectInfo.INFO_REFERENCEDESIGNATION)
                         End If
 
                     End If
@@ -351,7 +351,7 @@ Public Class ProcesaVitrinas
         Dim ltypename As String
         Dim lchildId As Int64
         Dim lCristalChoice As Double
-        Dim lPuntos, lIncremento As String
+        Dim lDescripcion, lIncremento As String
         Dim gCristales, descGrupoGL, codGrupoGL As String
         Dim nuevaTabla, mitadTabla As Int64
 
@@ -368,8 +368,8 @@ Public Class ProcesaVitrinas
                      "FR_1PRVA", "FR_1PHVA", "FR_1PRVVERT", "FR_1PAVA"
                     lCristalChoice = 0
 
-                    lPuntos = GoScene.ObjectGetInfo(Me.GlSessionId, lchildId, ObjectInfo.INFO_REFERENCEDESIGNATION)
-                    lPuntos = FormateaDescripcion(lPuntos)
+                    lDescripcion = GoScene.ObjectGetInfo(Me.GlSessionId, lchildId, ObjectInfo.INFO_REFERENCEDESIGNATION)
+                    lDescripcion = FormateaDescripcion(lDescripcion)
 
                     Select Case auxd
                         Case 1
@@ -424,7 +424,7 @@ Public Class ProcesaVitrinas
                             codGrupoGL = "_4_" & mitadTabla & "_" & lTabla
                         Case "Cristal Fusin"
                             codGrupoGL = "0"
-                            GoScene.ObjectSetInfo(GlSessionId, lchildId, lPuntos, ObjectInfo.INFO_REFERENCEDESIGNATION)
+                            GoScene.ObjectSetInfo(GlSessionId, lchildId, lDescripcion, ObjectInfo.INFO_REFERENCEDESIGNATION)
                         Case Else
                             codGrupoGL = "_0_"
                     End Select
@@ -436,12 +436,12 @@ Public Class ProcesaVitrinas
 
                             Dim lNpuntos = lCristalChoice + CLng(lIncremento)
 
-                            lPuntos = lPuntos & vbCrLf & _
+                            lDescripcion = lDescripcion & vbCrLf & _
                                       "#Incremento por cristal " & descGrupoGL & " (" & gCristales & ") de " & lIncremento & " puntos.#"
 
                             GoScene.ObjectSetInfo(GlSessionId, lchildId, CStr(lNpuntos), ObjectInfo.INFO_PRICE)
                             GoScene.ObjectSetInfo(GlSessionId, lchildId, CStr(lNpuntos), ObjectInfo.INFO_BASEPRICE)
-                            GoScene.ObjectSetInfo(GlSessionId, lchildId, lPuntos, ObjectInfo.INFO_REFERENCEDESIGNATION)
+                            GoScene.ObjectSetInfo(GlSessionId, lchildId, lDescripcion, ObjectInfo.INFO_REFERENCEDESIGNATION)
                         End If
                     End If
 
@@ -449,8 +449,8 @@ Public Class ProcesaVitrinas
                 ' auxd and codModelo are.
                 Case "FR_1PRVAMA", "FR_1PRVAME", "FR_1PRVAR7", "FR_1PRVAYE", "FR_1PABAMA", "FR_1PABAME", "FR_1PABAR7", "FR_1PABAYE"
                     lCristalChoice = 0
-                    lPuntos = GoScene.ObjectGetInfo(Me.GlSessionId, lchildId, ObjectInfo.INFO_REFERENCEDESIGNATION)
-                    lPuntos = FormateaDescripcion(lPuntos)
+                    lDescripcion = GoScene.ObjectGetInfo(Me.GlSessionId, lchildId, ObjectInfo.INFO_REFERENCEDESIGNATION)
+                    lDescripcion = FormateaDescripcion(lDescripcion)
 
                     descGrupoGL = GoScene.ObjectGetInfo(Me.GlSessionId, lchildId, 85)
                     gCristales = GoScene.ObjectGetInfo(Me.GlSessionId, lchildId, 86)
@@ -470,7 +470,7 @@ Public Class ProcesaVitrinas
                             codGrupoGL = "_4_" & mitadTabla & "_" & lTabla
                         Case "Cristal Fusin"
                             codGrupoGL = "0"
-                            GoScene.ObjectSetInfo(GlSessionId, lchildId, lPuntos, ObjectInfo.INFO_REFERENCEDESIGNATION)
+                            GoScene.ObjectSetInfo(GlSessionId, lchildId, lDescripcion, ObjectInfo.INFO_REFERENCEDESIGNATION)
                         Case Else
                             codGrupoGL = "_0_"
                     End Select
@@ -482,12 +482,12 @@ Public Class ProcesaVitrinas
 
                             Dim lNpuntos = lCristalChoice + CLng(lIncremento)
 
-                            lPuntos = lPuntos & vbCrLf & _
+                            lDescripcion = lDescripcion & vbCrLf & _
                                       "#Incremento por cristal " & descGrupoGL & " (" & gCristales & ") de " & lIncremento & " puntos.#"
 
                             GoScene.ObjectSetInfo(GlSessionId, lchildId, CStr(lNpuntos), ObjectInfo.INFO_PRICE)
                             GoScene.ObjectSetInfo(GlSessionId, lchildId, CStr(lNpuntos), ObjectInfo.INFO_BASEPRICE)
-                            GoScene.ObjectSetInfo(GlSessionId, lchildId, lPuntos, ObjectInfo.INFO_REFERENCEDESIGNATION)
+                            GoScene.ObjectSetInfo(GlSessionId, lchildId, lDescripcion, ObjectInfo.INFO_REFERENCEDESIGNATION)
                         End If
                     End If
             End Select
