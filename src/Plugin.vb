@@ -353,8 +353,6 @@ Partial Public Class Plugin
 
         lSceneObjectsNb = GoScene.ObjectGetChildrenNb(GlSessionId, -2, 0)
 
-        lSceneObjectsNb = GoScene.ObjectGetChildrenNb(GlSessionId, -2, 0)
-
         Call Inicializa(-2)
 
         ' Built only once per event. Later calls in the same session reuse it, together with
