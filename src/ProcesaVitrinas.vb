@@ -17,7 +17,7 @@ Public Class ProcesaVitrinas
         End Get
     End Property
 
-    Private ReadOnly Property GlSessionId() As Object
+    Private ReadOnly Property GlSessionId() As Int64
         Get
             Return _GlSessionId
         End Get
@@ -500,7 +500,7 @@ Public Class ProcesaVitrinas
     ''' even where it holds a "#" of its own.
     ''' </summary>
     Private Function FormateaDescripcion(ByVal desc As String) As String
-        Dim pos As Object
+        Dim pos As Integer
         pos = InStr(1, desc, vbCrLf & "#")
         If pos > 0 Then
             ' For "Mueble" & vbCrLf & "#...#", the CR LF is at position 7, so Mid keeps 6
